@@ -1,0 +1,28 @@
+''' <summary>
+''' One sensor found on the network; its public fields are assigned directly, without checks.
+''' </summary>
+Public Class SIS
+    Public Enum SISStatusConst
+        Normal = 0
+        Diagnostics = 1
+        ''' <summary>
+        ''' Only the crash state is negative.
+        ''' </summary>
+        Crashing = -1
+    End Enum
+
+	Public m_strName As String
+	Public m_strIP As String
+	Public m_strMAC As String
+	Public m_strMask As String
+	Public m_strApplication As String
+	Public m_strHardware As String
+	Public m_strSerNumber As String
+    Public m_SISStatus As SISStatusConst
+	Public m_strAccess As String
+    Public m_Capabilities As Integer
+    Public m_strType As String
+    Public m_crashLog As String
+    Public m_initTime As Long
+    Public m_nextPack As Integer
+End Class
