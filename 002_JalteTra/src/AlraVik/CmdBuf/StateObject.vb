@@ -1,7 +1,7 @@
 Imports System.Net.Sockets
 Imports System.Text
 
-Namespace AlraVik.CmdBuf
+Namespace Global.AlraVik.CmdBuf
 ''' <summary>
 ''' One instance per connection, carrying socket, buffer and received text between async reads.
 ''' </summary>
