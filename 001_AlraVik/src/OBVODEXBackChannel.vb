@@ -1383,15 +1383,16 @@ Public Class OBVODEXBackChannel
             Buffer.BlockCopy(ReadBuffer, 0, pPacketBuffer.ByteBuffer, 0, pPacketBuffer.dataLength)
             pPacketBuffer.head = 0
             pPacketBuffer.tail = pPacketBuffer.dataLength
-            ' A read happens only when the pending count is strictly below this free space. An
-            ' exact fit is also left unread until a later tick.
+            ' A read takes no more than this free space.
             pPacketBuffer.spaceAvailable = pPacketBuffer.buffersize - pPacketBuffer.dataLength
 
-            ' If there is not enough spaceAvailable, we will skip the reads until processing removes a message
+            ' If there is not enough spaceAvailable, we read what fits and processing makes room
             If iretval > pPacketBuffer.spaceAvailable Then
                 RaiseEvent DebugInfo("Buffer Full")
-                ' Don't read until there is enough space. TCP will take care of the rest
-            ElseIf iretval > 0 And iretval < pPacketBuffer.spaceAvailable Then
+                ' TCP keeps the rest until a later tick
+                iretval = pPacketBuffer.spaceAvailable
+            End If
+            If iretval > 0 Then
                 ' If the read region of the buffer will overflow the end of the buffer, we need to read in
                 ' two separate 'wrapping' chunks. If not, we can read it all in directly
                 If iretval + pPacketBuffer.tail > pPacketBuffer.buffersize Then
