@@ -36,6 +36,9 @@ Public Class Browser
     'declare port
     Private iPort As Integer = 5000
 
+    'the address that messages are sent to: SENSOR_BROADCAST, or the broadcast address when it is unset
+    Private broadcastAddress As IPAddress = If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("SENSOR_BROADCAST")), IPAddress.Broadcast, IPAddress.Parse(Environment.GetEnvironmentVariable("SENSOR_BROADCAST")))
+
     'declare data (string) received
     Private strdata As String
 
@@ -162,7 +165,7 @@ Public Class Browser
                 RaiseEvent BrowseNak(result)
                 Exit Sub
             End If
-            Dim epLocal As New IPEndPoint(IPAddress.Broadcast, iPort)
+            Dim epLocal As New IPEndPoint(broadcastAddress, iPort)
 
             'clear array
             Array.Clear(Me.m_systems, 0, UBound(m_systems) + 1)
@@ -262,7 +265,7 @@ Public Class Browser
                 byteData = Encoder.GetBytes(strSysList)
 
 
-                Dim epLocal As New IPEndPoint(IPAddress.Broadcast, iPort)
+                Dim epLocal As New IPEndPoint(broadcastAddress, iPort)
                 sock.SendTo(byteData, epLocal)
                 'so that we can respond once the reply comes in
                 Me.m_sysEditing = result
@@ -709,7 +712,7 @@ Public Class Browser
             If Me.m_state = CtrlState.SettingDiag & m_diagMode = DiagMode.Hard Then
                 data = "OBVODEX STAY" & vbLf & "MAC:" & Me.m_systems(Me.m_sysDiag).m_strMAC & vbLf
                 byteData = Encoder.GetBytes(data)
-                Dim epLocal As New IPEndPoint(IPAddress.Broadcast, iPort)
+                Dim epLocal As New IPEndPoint(broadcastAddress, iPort)
 
                 sock.SendTo(byteData, epLocal)
                 tmrDiagPeriod.Enabled = True
