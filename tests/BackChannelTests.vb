@@ -79,6 +79,10 @@ Public Class BackChannelTests
             .Concat(Frame(17)).Concat(Frame(21)).ToArray()
     End Function
 
+    ' A 2 x 2 image, and the buffer that it fills: each sample three times, then the spare byte.
+    Private Shared ReadOnly TwoByTwo As Byte() = Image(5, 5, New Byte() {10, 20, 30, 40})
+    Private Shared ReadOnly TwoByTwoBuffer As Byte() = {10, 10, 10, 20, 20, 20, 30, 30, 30, 40, 40, 40, 0}
+
     ' A channel and its peer, with OnImage counted; the channel keeps its first skip of 2.
     Private images As Integer
 
@@ -92,9 +96,9 @@ Public Class BackChannelTests
     Public Sub BytesBeforeTheFrameStartAreSkipped()
         Dim peer As Socket = Nothing
         Dim channel As OBVODEXBackChannel = Receiving(peer)
-        peer.Send(New Byte() {1, &HD, &H55, 0}.Concat(Image(5, 5, New Byte() {10, 20, 30, 40})).ToArray())
+        peer.Send(New Byte() {1, &HD, &H55, 0}.Concat(TwoByTwo).ToArray())
         Assert.True(PumpUntil(Function() images = 1))
-        Assert.Equal(New Byte() {10, 10, 10, 20, 20, 20, 30, 30, 30, 40, 40, 40, 0}, channel.GetImage24BPPByteArray())
+        Assert.Equal(TwoByTwoBuffer, channel.GetImage24BPPByteArray())
         channel.Disconnect()
     End Sub
 
@@ -102,7 +106,7 @@ Public Class BackChannelTests
     Public Sub AFrameSplitAcrossReadsIsTakenWhole()
         Dim peer As Socket = Nothing
         Dim channel As OBVODEXBackChannel = Receiving(peer)
-        Dim bytes As Byte() = Image(5, 5, New Byte() {10, 20, 30, 40})
+        Dim bytes As Byte() = TwoByTwo
         ' Cut inside the data packet, after its first two samples.
         Dim cut As Integer = bytes.Length - 21
         peer.Send(bytes.Take(cut).ToArray())
@@ -110,7 +114,7 @@ Public Class BackChannelTests
         Assert.Equal(0, images)
         peer.Send(bytes.Skip(cut).ToArray())
         Assert.True(PumpUntil(Function() images = 1))
-        Assert.Equal(New Byte() {10, 10, 10, 20, 20, 20, 30, 30, 30, 40, 40, 40, 0}, channel.GetImage24BPPByteArray())
+        Assert.Equal(TwoByTwoBuffer, channel.GetImage24BPPByteArray())
         channel.Disconnect()
     End Sub
 
@@ -118,7 +122,7 @@ Public Class BackChannelTests
     Public Sub AWindowOutsideTheCCDKeepsTheOldSize()
         Dim peer As Socket = Nothing
         Dim channel As OBVODEXBackChannel = Receiving(peer)
-        peer.Send(Image(5, 5, New Byte() {10, 20, 30, 40}))
+        peer.Send(TwoByTwo)
         Assert.True(PumpUntil(Function() images = 1))
         peer.Send(Image(700, 5, New Byte() {50, 60, 70, 80}))
         Assert.True(PumpUntil(Function() images = 2))
