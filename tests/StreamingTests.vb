@@ -73,6 +73,35 @@ Public Class StreamingTests
     End Sub
 
     <Fact>
+    Public Sub SettingsMadeBeforeConnectGoOutWithPlay()
+        channel = New OBVODEXBackChannel("127.0.0.2")
+        watcher = New ImageWatcher(channel)
+        channel.ImageResolution = OBVODEXBackChannel.IResolutionEnum.SixtyFourth
+        channel.ImageColorMode = OBVODEXBackChannel.ColorMode.Color
+        channel.Connect()
+        channel.PlayImages()
+        watcher.NextImage()
+        Assert.Equal(80, channel.ImageWidth)
+        Assert.Equal(watcher.Scene(0, 0, 7, True), watcher.LastImage)
+        channel.Disconnect()
+    End Sub
+
+    <Fact>
+    Public Sub ConnectAgainAfterDisconnectStreamsAgain()
+        ' At full size an image spans many reads, so Disconnect leaves part of one unread.
+        ConnectAndPlay("127.0.0.2", OBVODEXBackChannel.IResolutionEnum.Full, OBVODEXBackChannel.ColorMode.GrayScale)
+        channel.Disconnect()
+        Dim results As New List(Of Integer)
+        AddHandler channel.OnConnect, Sub(result As Integer) results.Add(result)
+        channel.Connect()
+        Assert.Equal(New Integer() {0}, results)
+        channel.PlayImages()
+        watcher.NextImage()
+        Assert.Equal(watcher.Scene(0, 0, 0, False), watcher.LastImage)
+        channel.Disconnect()
+    End Sub
+
+    <Fact>
     Public Sub StopImagesStopsOnImage()
         ConnectAndPlay("127.0.0.2", OBVODEXBackChannel.IResolutionEnum.SixtyFourth, OBVODEXBackChannel.ColorMode.GrayScale)
         channel.StopImages()

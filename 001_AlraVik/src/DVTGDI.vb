@@ -5,6 +5,7 @@
 Public Module DVTGDI
     Public Declare Function CreateCompatibleDC Lib "coredll.dll" (ByVal hdc As IntPtr) As IntPtr
     Public Declare Function GetDC Lib "coredll.dll" (ByVal hWnd As IntPtr) As IntPtr
+    Public Declare Function ReleaseDC Lib "coredll.dll" (ByVal hWnd As IntPtr, ByVal hDC As IntPtr) As Int32
     Public Declare Function GetActiveWindow Lib "coredll.dll" () As IntPtr
     Public Declare Function CreateBitmap Lib "coredll.dll" (ByVal nWidth As Int32, ByVal nHeight As Int32, ByVal cPlanes As Int32, ByVal cBitsPerPel As Int32, ByVal lpvBits() As Byte) As IntPtr
     Public Declare Function CreateCompatibleBitmap Lib "coredll.dll" (ByVal hdc As IntPtr, ByVal nWidth As Int32, ByVal nHeight As Int32) As IntPtr

@@ -102,16 +102,16 @@ Public Class OBVODEXBackChannel
     ''' </summary>
     Friend Const DSTINVERT As Integer = &H550009
     Friend Const BLACKNESS As Integer = &H42
-    Friend Const MERGECOPY As Integer = &HC00CA
+    Friend Const MERGECOPY As Integer = &HC000CA
     Friend Const MERGEPAINT As Integer = &HBB0226
-    Friend Const NOTSRCCOPY As Integer = &H33008
+    Friend Const NOTSRCCOPY As Integer = &H330008
     Friend Const NOTSRCERASE As Integer = &H1100A6
-    Friend Const PATCOPY As Integer = &HF0021
+    Friend Const PATCOPY As Integer = &HF00021
     Friend Const PATINVERT As Integer = &H5A0049
     Friend Const PATPAINT As Integer = &HFB0A09
     Friend Const SRCAND As Integer = &H8800C6
     Friend Const SRCCOPY As Integer = &HCC0020
-    Friend Const SRCERASE As Integer = &H4400328
+    Friend Const SRCERASE As Integer = &H440328
     Friend Const SRCINVERT As Integer = &H660046
     Friend Const SRCPAINT As Integer = &HEE0086
     Friend Const WHITENESS As Integer = &HFF0062
@@ -381,10 +381,14 @@ Public Class OBVODEXBackChannel
     ''' These initialisers run while Width is 0, so both start at 0 until ProcessBGImageHeader
     ''' recomputes them.
     ''' </summary>
-    Private pextraBytes As Integer = (pOBVODEXImage.Width * pbytesPerPixel) Mod 4
+    Private pextraBytes As Integer = (pOBVODEXImage.Width * pbytesPerPixel) Mod 2
     Private pBMStride As Integer = (pbytesPerPixel * pOBVODEXImage.Width) + pextraBytes
     Private t1 As DateTime = DateTime.Now
     Dim b As Integer
+    ''' <summary>
+    ''' The bitmap DrawImage last gave the picture box; it is freed when the next one replaces it.
+    ''' </summary>
+    Private pShownBitmap As Bitmap
 
     ''*************
     'Object Events
@@ -455,6 +459,8 @@ Public Class OBVODEXBackChannel
         ImageColorMode = ImageSensorColorType
     End Sub
     Public Sub Dispose() Implements IDisposable.Dispose
+        If Not IsNothing(bgReceiveTimer) Then bgReceiveTimer.Dispose()
+        If Not IsNothing(Me.pbgSocket) Then Me.pbgSocket.Close()
         Me.pbgSocket = Nothing
     End Sub
 
@@ -528,9 +534,11 @@ Public Class OBVODEXBackChannel
             pOBVODEXImage.SkipCols = Value
             pOBVODEXImage.SkipRows = Value
             pOBVODEXImage.Resolution = Value
-            ' Resends the window so the sensor applies the new skip values. This also sends
-            ' without a connection check.
-            SetImageWindow()
+            ' Resends the window so the sensor applies the new skip values. Only while connected;
+            ' otherwise the window goes out with StartBackgroundTransfers.
+            If pOBVODEXCamera.IsConnected Then
+                SetImageWindow()
+            End If
             GetImageMode = pGetImageMode
         End Set
     End Property
@@ -662,6 +670,12 @@ Public Class OBVODEXBackChannel
             If pbgSocket.Connected Then
                 pOBVODEXCamera.IsConnected = False
                 pbgSocket.Shutdown(Net.Sockets.SocketShutdown.Both)
+                ' Polling and the unread bytes end with the connection, and a shut-down socket
+                ' cannot connect again, so the next Connect gets a new one.
+                bgReceiveTimer.Enabled = False
+                pPacketBuffer.dataLength = 0
+                pbgSocket.Close()
+                pbgSocket = New System.Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
             End If
             RaiseEvent OnDisconnect(0)
         Catch ex As Exception
@@ -1020,8 +1034,9 @@ Public Class OBVODEXBackChannel
            ImageWidth <> pOBVODEXImage.Width Then
             pOBVODEXImage.Height = ImageHeight
             pOBVODEXImage.Width = ImageWidth
-            ' Example: Width 161 gives 483 Mod 4 = 3 and a stride of 486.
-            pextraBytes = (pOBVODEXImage.Width * pbytesPerPixel) Mod 4
+            ' Rows are padded to whole 16-bit words. Example: Width 161 gives 483 Mod 2 = 1 and a
+            ' stride of 484.
+            pextraBytes = (pOBVODEXImage.Width * pbytesPerPixel) Mod 2
             pBMStride = (pbytesPerPixel * pOBVODEXImage.Width) + pextraBytes
             If ImageColorMode = ColorMode.Color Then
                 ReDim pRGBImageBuffer((pOBVODEXImage.Width * pOBVODEXImage.Height * 3))
@@ -1039,7 +1054,7 @@ Public Class OBVODEXBackChannel
         dataLength = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
         pOBVODEXImage.ImageID = PeekInt32(pPacketBuffer.head + 3)
         pOBVODEXImage.ImageName = PeekString(pPacketBuffer.head + 7, _
-                                          (packetType - 5))
+                                          (packetType - 6))
     End Function
 
     ''' <summary>
@@ -1148,6 +1163,18 @@ Public Class OBVODEXBackChannel
         Return pRGBImageBuffer
 
     End Function
+    ''' <summary>
+    ''' A copy of the assembled image with each row padded to pBMStride bytes, as CreateBitmap
+    ''' reads its bits.
+    ''' </summary>
+    Private Function GetImageWordAlignedBytes() As Byte()
+        Dim rowBytes As Integer = pOBVODEXImage.Width * pbytesPerPixel
+        Dim aligned(pBMStride * pOBVODEXImage.Height) As Byte
+        For iy As Integer = 0 To pOBVODEXImage.Height - 1
+            Buffer.BlockCopy(pRGBImageBuffer, iy * rowBytes, aligned, iy * pBMStride, rowBytes)
+        Next
+        Return aligned
+    End Function
     Public Function GetImage24BPPBytes() As Byte()
         Dim BlueValue As Integer
         Dim mybmp As Bitmap = New Bitmap(ImageWidth, ImageHeight)
@@ -1183,7 +1210,7 @@ Public Class OBVODEXBackChannel
                                     GreenValue = Intensity
                                     BlueValue = Intensity
                                     PixColor = Color.FromArgb(Intensity, GreenValue, BlueValue)
-                                    mybmp.SetPixel(iy + pOBVODEXCamera.AcqWindowY1, iy + pOBVODEXCamera.AcqWindowY1, PixColor)
+                                    mybmp.SetPixel(ix + pOBVODEXCamera.AcqWindowX1, iy + pOBVODEXCamera.AcqWindowY1, PixColor)
                                 Next
                             Next
                         End If
@@ -1272,7 +1299,7 @@ Public Class OBVODEXBackChannel
                 bits = 3
                 extraBytes = (pOBVODEXImage.Width * bits) Mod 4
                 bh = (bits * pOBVODEXImage.Width) + extraBytes
-                img24bppBuff = GetImage24BPPByteArray()
+                img24bppBuff = GetImageWordAlignedBytes()
                 ' The bitmap takes the current Width and Height, which must match the buffer size
                 ' set by ProcessBGImageHeader.
                 myCompDC2DstDC5 = CreateBitmap(pOBVODEXImage.Width, pOBVODEXImage.Height, 1, 24, img24bppBuff)
@@ -1303,10 +1330,13 @@ Public Class OBVODEXBackChannel
                 DeleteObject(myCompDC2DstDC5)
                 DeleteDC(hdcDest)
                 DeleteDC(myInMemoryBitmap.hMemoryDC)
+                ReleaseDC(IntPtr.Zero, hScreenDC)
 
-                mybmp.Dispose()
+                ' The picture box shows mybmp now, so the one it showed before is the one to free.
+                If Not IsNothing(pShownBitmap) Then pShownBitmap.Dispose()
+                pShownBitmap = mybmp
             ElseIf sysinfo.wProcessorArchitecture.ToString() = "Intel" Then
-                img24bppBuff = GetImage24BPPByteArray()
+                img24bppBuff = GetImageWordAlignedBytes()
                 hwDC = GetActiveWindow()
                 RaiseEvent DebugInfo("Paint->hWnd:" & hwDC.ToString)
                 hDC = GetDC(hwDC)
@@ -1341,7 +1371,7 @@ Public Class OBVODEXBackChannel
                 RaiseEvent DebugInfo("Paint->DeleteHBmp:" & StretchResult)
                 DeleteResult = DeleteDC(hsidDC)
                 RaiseEvent DebugInfo("Paint->DeleteHDC:" & StretchResult)
-                DeleteResult = DeleteDC(hDC)
+                DeleteResult = ReleaseDC(hwDC, hDC)
                 RaiseEvent DebugInfo("Paint->DeleteHwDC:" & StretchResult)
             End If
         Catch Ex As Exception
