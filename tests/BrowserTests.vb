@@ -66,10 +66,32 @@ Public Class BrowserTests
         Assert.True(Gives(AddressOf browser.browse, "BrowseAck 2"))
     End Sub
 
+    ' Sends a datagram to Browser's port, as a host on the network would.
+    Private Shared Sub SendToPort(ByVal text As String)
+        Using udp As New System.Net.Sockets.UdpClient
+            udp.EnableBroadcast = True
+            udp.Send(System.Text.Encoding.ASCII.GetBytes(text), text.Length, "127.255.255.255", 5000)
+        End Using
+    End Sub
+
+    ' The first lines of each of Sensor1's crash log packets.
+    Private Const Sensor1Packet As String = "SYSTEM ERROR!" & vbLf & "MAC: " & Mac1 & vbLf & "Name: Sensor1" & vbLf & "IP: 127.0.0.2" & vbLf
+
     <Fact>
     Public Sub BrowseListsTheSensors()
         Browse()
         Assert.Equal(New String() {"Sensor1 SN1001 127.0.0.2", "Sensor2 SN1002 127.0.0.3"}, listed.OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyOrUnreadableDatagramLeavesBrowserListening()
+        SendToPort("")
+        Browse()
+        Assert.True(Gives(Sub()
+                              browser.browse()
+                              SendToPort("OBVODEX ANNOUNCE" & vbLf & "MAC:" & Unknown & vbLf & "Capabilities:none" & vbLf)
+                          End Sub, "BrowseAck 2"))
+        Browse()
     End Sub
 
     <Fact>
@@ -123,9 +145,18 @@ Public Class BrowserTests
         Browse()
         browser.StartCapturing(True)
         Assert.True(Gives(Sub() standIn.Crash("Sensor1"), "SystemCrashedWithLog " & Mac1 & " 0"))
-        Dim packet As String = "SYSTEM ERROR!" & vbLf & "MAC: " & Mac1 & vbLf & "Name: Sensor1" & vbLf & "IP: 127.0.0.2" & vbLf
-        Assert.Equal(packet & "00000000" & vbLf & "Received OBVODEX DISCOVER" & vbLf & vbCr & _
-                     packet & "00000001" & vbLf & "Received OBVODEX DISCOVER", crashLog)
+        Assert.Equal(Sensor1Packet & "00000000" & vbLf & "Received OBVODEX DISCOVER" & vbLf & vbCr & _
+                     Sensor1Packet & "00000001" & vbLf & "Received OBVODEX DISCOVER", crashLog)
+    End Sub
+
+    <Fact>
+    Public Sub ALogThatTheTimerReportsLeavesTheNextLogWhole()
+        Browse()
+        browser.StartCapturing(True)
+        ' A log whose closing packet never comes: the timer reports it after a second.
+        Assert.True(Gives(Sub() SendToPort(Sensor1Packet & "00000000" & vbLf & "Cut off" & vbCrLf), "SystemCrashedWithLog " & Mac1 & " 0"))
+        Assert.True(Gives(Sub() standIn.Crash("Sensor1"), "SystemCrashedWithLog " & Mac1 & " 0"))
+        Assert.Equal(Sensor1Packet & "00000000" & vbLf & "Received OBVODEX DISCOVER", crashLog)
     End Sub
 
     <Fact>

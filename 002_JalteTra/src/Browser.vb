@@ -304,8 +304,8 @@ Public Class Browser
     End Sub
 
     ''' <summary>
-    ''' Every path that handles data must call BeginReceiveFrom again, or listening stops. An
-    ''' exception caught below ends the receive loop, because the re-arm at the end is skipped.
+    ''' Every path that handles data must call BeginReceiveFrom again, or listening stops. After an
+    ''' exception caught below, Receive arms it again.
     ''' Events raised here come from the socket callback thread, not the form's thread.
     ''' </summary>
     Private Sub ReceiveCallback(ByVal ar As IAsyncResult)
@@ -318,7 +318,7 @@ Public Class Browser
                 i_received = handler.EndReceiveFrom(ar, New IPEndPoint(IPAddress.Any, 5000))
                 Dim Ack As Boolean
 
-                ' A zero-byte result also ends the loop, because the re-arm is inside this block.
+                ' A zero-byte result is not parsed, and the re-arm below this block still runs.
                 If i_received > 0 Then
                     'convert data from bytes to string
                     Dim tempStr As String = Encoding.ASCII.GetString(recv_state.buffer, 0, i_received)
@@ -519,13 +519,13 @@ Public Class Browser
                             RaiseEvent EditSysNak(sysMacIP, errorCode)
                         End If
                     End If
-
-                    'keep waiting for incoming data
-                    handler.BeginReceiveFrom(recv_state.buffer, 0, recv_state.BufferSize, SocketFlags.None, New IPEndPoint(IPAddress.Any, 5000), AddressOf ReceiveCallback, recv_state)
                 End If
+                'keep waiting for incoming data
+                handler.BeginReceiveFrom(recv_state.buffer, 0, recv_state.BufferSize, SocketFlags.None, New IPEndPoint(IPAddress.Any, 5000), AddressOf ReceiveCallback, recv_state)
             End If
         Catch ex As Exception
             Console.WriteLine("EXCEPTION: " & ex.ToString)
+            Receive(sock)
             Return
         End Try
     End Sub
@@ -697,6 +697,7 @@ Public Class Browser
                     'reset values
                     m_systems(i).m_crashLog = ""
                     m_systems(i).m_initTime = 0
+                    m_systems(i).m_nextPack = 0
                 End If
             End If
         Next
@@ -709,7 +710,7 @@ Public Class Browser
         Dim byteData() As Byte
         'send
         Try
-            If Me.m_state = CtrlState.SettingDiag & m_diagMode = DiagMode.Hard Then
+            If Me.m_state = CtrlState.SettingDiag And m_diagMode = DiagMode.Hard Then
                 data = "OBVODEX STAY" & vbLf & "MAC:" & Me.m_systems(Me.m_sysDiag).m_strMAC & vbLf
                 byteData = Encoder.GetBytes(data)
                 Dim epLocal As New IPEndPoint(broadcastAddress, iPort)
