@@ -27,6 +27,8 @@ Public Class FormTests
             list.SelectedItem = "Sensor2 SN1002"
             Assert.True(connect.Enabled)
 
+            ' Image, Resolution, Sixtyfourth, before Connect: the channel streams what the menu shows.
+            form.Menu.MenuItems(0).MenuItems(1).MenuItems(0).PerformClick()
             connect.PerformClick()
             Assert.Equal("Disconnect", connect.Text)
             Assert.False(browse.Enabled)
@@ -34,22 +36,27 @@ Public Class FormTests
             Assert.Equal("127.0.0.3", channel.IPAddress)
             Dim watcher As New ImageWatcher(channel)
             watcher.NextImage()
-            Assert.Equal(320, channel.ImageWidth)
-            Assert.Equal(watcher.Scene(0, 0, 1, False), watcher.LastImage)
-
-            ' Image, Resolution, Sixtyfourth; then Image, ColorMode, Color.
-            form.Menu.MenuItems(0).MenuItems(1).MenuItems(0).PerformClick()
-            watcher.NextImage()
             Assert.Equal(80, channel.ImageWidth)
             Assert.Equal(watcher.Scene(0, 0, 7, False), watcher.LastImage)
+
+            ' Image, Resolution, Quarter; then Image, ColorMode, Color.
+            form.Menu.MenuItems(0).MenuItems(1).MenuItems(2).PerformClick()
+            watcher.NextImage()
+            Assert.Equal(320, channel.ImageWidth)
+            Assert.Equal(watcher.Scene(0, 0, 1, False), watcher.LastImage)
             form.Menu.MenuItems(0).MenuItems(0).MenuItems(0).PerformClick()
             watcher.NextImage()
-            Assert.Equal(watcher.Scene(0, 0, 7, True), watcher.LastImage)
+            Assert.Equal(watcher.Scene(0, 0, 1, True), watcher.LastImage)
 
             connect.PerformClick()
             Assert.Equal("Connect", connect.Text)
             Assert.True(browse.Enabled)
             Assert.True(list.Enabled)
+
+            ' Browsing again empties the list and the pick with it, so Connect waits for a new one.
+            browse.PerformClick()
+            Assert.True(PumpUntil(Function() Not connect.Enabled))
+            Assert.Equal(2, list.Items.Count)
         Finally
             form.Close()
             standIn.Stop()

@@ -26,16 +26,16 @@ Public Class Form1
     ' Most common raster operations
     Public Const DSTINVERT As Int32 = 5570569
     Public Const BLACKNESS As Int32 = &H42
-    Public Const MERGECOPY As Int32 = 786634
+    Public Const MERGECOPY As Int32 = 12583114
     Public Const MERGEPAINT As Int32 = 12255782
-    Public Const NOTSRCCOPY As Int32 = 208904
+    Public Const NOTSRCCOPY As Int32 = 3342344
     Public Const NOTSRCERASE As Int32 = 1114278
-    Public Const PATCOPY As Int32 = 983073
+    Public Const PATCOPY As Int32 = 15728673
     Public Const PATINVERT As Int32 = 5898313
     Public Const PATPAINT As Int32 = 16452105
     Public Const SRCAND As Int32 = 8913094
     Public Const SRCCOPY As Int32 = 13369376
-    Public Const SRCERASE As Int32 = 71303976
+    Public Const SRCERASE As Int32 = 4457256
     Public Const SRCINVERT As Int32 = 6684742
     Public Const SRCPAINT As Int32 = 15597702
     Public Const WHITENESS As Int32 = 16711778
@@ -87,12 +87,15 @@ Public Class Form1
         ' The button caption doubles as the connection state, so this text must match the
         ' designer's caption.
         If btConnect.Text = "Connect" Then
-            ' Combo index i maps to listSys(i) because BrowseAck adds items in array order.
+            ' Combo index i maps to listSys(i) because BrowseAck adds items in array order. Escape or
+            ' Return in the list can drop the pick without an event, leaving Connect enabled.
+            If cbSystems.SelectedIndex = -1 Then Exit Sub
+            DVTSID.Dispose()
             DVTSID = New AlraVik.OBVODEXBackChannel(listSys(cbSystems.SelectedIndex).m_strIP)
             DVTSID.Connect()
-            DVTSID.ImageResolution = CInt(OBVODEXBackChannel.IResolutionEnum.Quarter)
-            DVTSID.ImageColorMode = CInt(OBVODEXBackChannel.ColorMode.Grayscale)
-            ' Colour mode and resolution are set before streaming starts.
+            DVTSID.ImageResolution = CInt(If(MenuResolutionFull.Checked, OBVODEXBackChannel.IResolutionEnum.Full, If(MenuResolution4.Checked, OBVODEXBackChannel.IResolutionEnum.Quarter, If(MenuResolution64.Checked, OBVODEXBackChannel.IResolutionEnum.SixtyFourth, OBVODEXBackChannel.IResolutionEnum.Sixteenth))))
+            DVTSID.ImageColorMode = CInt(If(MenuColorModeColor.Checked, OBVODEXBackChannel.ColorMode.Color, OBVODEXBackChannel.ColorMode.Grayscale))
+            ' Colour mode and resolution, as the menu shows them, are set before streaming starts.
             DVTSID.PlayImages()
             pbDVTSID.Image = b
             btConnect.Text = "Disconnect"
@@ -164,6 +167,8 @@ Public Class Form1
     ''' </summary>
     Private Sub br_BrowseAck(ByVal NumSys As Integer, ByVal systems() As SIS) Handles br.BrowseAck
         cbSystems.Items.Clear()
+        ' The pick went with the items, and Connect waits for a new one.
+        btConnect.Enabled = False
         ' listSys is replaced along with the items, keeping combo indexes aligned with it.
         listSys = systems
         For i As Integer = 0 To NumSys - 1
@@ -176,8 +181,8 @@ Public Class Form1
     End Sub
 
     Private Sub cbSystems_SelectedValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cbSystems.SelectedValueChanged
-        ' Any selection enables Connect.
-        btConnect.Enabled = True
+        ' Only a picked sensor enables Connect; clearing the list leaves none picked.
+        btConnect.Enabled = cbSystems.SelectedIndex <> -1
     End Sub
 
     Private Sub DVTSID_DebugInfo(ByVal DebugStr As String) Handles DVTSID.DebugInfo
@@ -185,13 +190,13 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Runs once the channel reports a connection. It sets its own image options and hands pbDVTSID
-    ''' to the channel.
+    ''' Runs once the channel reports a connection. It sets the image options the menu shows and
+    ''' hands pbDVTSID to the channel.
     ''' </summary>
     Private Sub DVTSID_OnConnect(ByVal Result As Integer) Handles DVTSID.OnConnect
-        DVTSID.ImageColorMode = CInt(OBVODEXBackChannel.ColorMode.Color)
+        DVTSID.ImageColorMode = CInt(If(MenuColorModeColor.Checked, OBVODEXBackChannel.ColorMode.Color, OBVODEXBackChannel.ColorMode.Grayscale))
         DVTSID.CameraResolution = 0
-        DVTSID.ImageResolution = CInt(OBVODEXBackChannel.IResolutionEnum.Sixteenth)
+        DVTSID.ImageResolution = CInt(If(MenuResolutionFull.Checked, OBVODEXBackChannel.IResolutionEnum.Full, If(MenuResolution4.Checked, OBVODEXBackChannel.IResolutionEnum.Quarter, If(MenuResolution64.Checked, OBVODEXBackChannel.IResolutionEnum.SixtyFourth, OBVODEXBackChannel.IResolutionEnum.Sixteenth))))
         DVTSID.SIDPictureBox = pbDVTSID
     End Sub
 End Class
