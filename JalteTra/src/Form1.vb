@@ -73,7 +73,6 @@ Public Class Form1
         DVTSID = New OBVODEXBackChannel
         MenuColorModeGrayscale.Checked = True 'necessary 
         MenuResolution16.Checked = True 'necessary
-        Dim bm As New Bitmap(100, 10)
         br = New Browser
         ' The browser must be connected before browse is called. Results arrive through BrowseAck.
         br.connect()
@@ -93,8 +92,8 @@ Public Class Form1
             DVTSID.Dispose()
             DVTSID = New AlraVik.OBVODEXBackChannel(listSys(cbSystems.SelectedIndex).m_strIP)
             DVTSID.Connect()
-            DVTSID.ImageResolution = CInt(If(MenuResolutionFull.Checked, OBVODEXBackChannel.IResolutionEnum.Full, If(MenuResolution4.Checked, OBVODEXBackChannel.IResolutionEnum.Quarter, If(MenuResolution64.Checked, OBVODEXBackChannel.IResolutionEnum.SixtyFourth, OBVODEXBackChannel.IResolutionEnum.Sixteenth))))
-            DVTSID.ImageColorMode = CInt(If(MenuColorModeColor.Checked, OBVODEXBackChannel.ColorMode.Color, OBVODEXBackChannel.ColorMode.Grayscale))
+            DVTSID.ImageResolution = If(MenuResolutionFull.Checked, OBVODEXBackChannel.IResolutionEnum.Full, If(MenuResolution4.Checked, OBVODEXBackChannel.IResolutionEnum.Quarter, If(MenuResolution64.Checked, OBVODEXBackChannel.IResolutionEnum.SixtyFourth, OBVODEXBackChannel.IResolutionEnum.Sixteenth)))
+            DVTSID.ImageColorMode = If(MenuColorModeColor.Checked, OBVODEXBackChannel.ColorMode.Color, OBVODEXBackChannel.ColorMode.Grayscale)
             ' Colour mode and resolution, as the menu shows them, are set before streaming starts.
             DVTSID.PlayImages()
             pbDVTSID.Image = b
@@ -117,13 +116,13 @@ Public Class Form1
     Private Sub MenuColorModeColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuColorModeColor.Click
         MenuColorModeColor.Checked = True
         MenuColorModeGrayscale.Checked = False
-        DVTSID.ImageColorMode = CInt(OBVODEXBackChannel.ColorMode.Color)
+        DVTSID.ImageColorMode = OBVODEXBackChannel.ColorMode.Color
     End Sub
 
     Private Sub MenuColorModeGrayscale_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuColorModeGrayscale.Click
         MenuColorModeColor.Checked = False
         MenuColorModeGrayscale.Checked = True
-        DVTSID.ImageColorMode = CInt(OBVODEXBackChannel.ColorMode.Grayscale)
+        DVTSID.ImageColorMode = OBVODEXBackChannel.ColorMode.Grayscale
     End Sub
 
     ''' <summary>
@@ -134,7 +133,7 @@ Public Class Form1
         MenuResolution4.Checked = False
         MenuResolution16.Checked = False
         MenuResolution64.Checked = True
-        DVTSID.ImageResolution = CInt(OBVODEXBackChannel.IResolutionEnum.SixtyFourth)
+        DVTSID.ImageResolution = OBVODEXBackChannel.IResolutionEnum.SixtyFourth
     End Sub
 
     Private Sub MenuResolution16_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuResolution16.Click
@@ -142,7 +141,7 @@ Public Class Form1
         MenuResolution4.Checked = False
         MenuResolution16.Checked = True
         MenuResolution64.Checked = False
-        DVTSID.ImageResolution = CInt(OBVODEXBackChannel.IResolutionEnum.Sixteenth)
+        DVTSID.ImageResolution = OBVODEXBackChannel.IResolutionEnum.Sixteenth
     End Sub
 
     Private Sub MenuResolution4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuResolution4.Click
@@ -150,7 +149,7 @@ Public Class Form1
         MenuResolution4.Checked = True
         MenuResolution16.Checked = False
         MenuResolution64.Checked = False
-        DVTSID.ImageResolution = CInt(OBVODEXBackChannel.IResolutionEnum.Quarter)
+        DVTSID.ImageResolution = OBVODEXBackChannel.IResolutionEnum.Quarter
     End Sub
 
     Private Sub MenuResolutionFull_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuResolutionFull.Click
@@ -158,7 +157,7 @@ Public Class Form1
         MenuResolution4.Checked = False
         MenuResolution16.Checked = False
         MenuResolution64.Checked = False
-        DVTSID.ImageResolution = CInt(OBVODEXBackChannel.IResolutionEnum.Full)
+        DVTSID.ImageResolution = OBVODEXBackChannel.IResolutionEnum.Full
     End Sub
 
     ''' <summary>
@@ -194,9 +193,9 @@ Public Class Form1
     ''' hands pbDVTSID to the channel.
     ''' </summary>
     Private Sub DVTSID_OnConnect(ByVal Result As Integer) Handles DVTSID.OnConnect
-        DVTSID.ImageColorMode = CInt(If(MenuColorModeColor.Checked, OBVODEXBackChannel.ColorMode.Color, OBVODEXBackChannel.ColorMode.Grayscale))
+        DVTSID.ImageColorMode = If(MenuColorModeColor.Checked, OBVODEXBackChannel.ColorMode.Color, OBVODEXBackChannel.ColorMode.Grayscale)
         DVTSID.CameraResolution = 0
-        DVTSID.ImageResolution = CInt(If(MenuResolutionFull.Checked, OBVODEXBackChannel.IResolutionEnum.Full, If(MenuResolution4.Checked, OBVODEXBackChannel.IResolutionEnum.Quarter, If(MenuResolution64.Checked, OBVODEXBackChannel.IResolutionEnum.SixtyFourth, OBVODEXBackChannel.IResolutionEnum.Sixteenth))))
+        DVTSID.ImageResolution = If(MenuResolutionFull.Checked, OBVODEXBackChannel.IResolutionEnum.Full, If(MenuResolution4.Checked, OBVODEXBackChannel.IResolutionEnum.Quarter, If(MenuResolution64.Checked, OBVODEXBackChannel.IResolutionEnum.SixtyFourth, OBVODEXBackChannel.IResolutionEnum.Sixteenth)))
         DVTSID.SIDPictureBox = pbDVTSID
     End Sub
 End Class
