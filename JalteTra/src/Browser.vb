@@ -295,7 +295,7 @@ Public Class Browser
             recv_state.workSocket = client
 
             'Receive data
-            client.BeginReceiveFrom(recv_state.buffer, 0, recv_state.BufferSize, SocketFlags.None, New IPEndPoint(IPAddress.Any, 5000), AddressOf ReceiveCallback, recv_state)
+            client.BeginReceiveFrom(recv_state.buffer, 0, recv_state.BufferSize, SocketFlags.None, New IPEndPoint(IPAddress.Any, iPort), AddressOf ReceiveCallback, recv_state)
             RaiseEvent ErrorMsg("Started beginReceive")
 
         Catch ex As Exception
@@ -315,7 +315,7 @@ Public Class Browser
                 Dim i_received As Integer
                 Dim recv_state As StateObject = ar.AsyncState
                 Dim handler As System.Net.Sockets.Socket = recv_state.workSocket
-                i_received = handler.EndReceiveFrom(ar, New IPEndPoint(IPAddress.Any, 5000))
+                i_received = handler.EndReceiveFrom(ar, New IPEndPoint(IPAddress.Any, iPort))
                 Dim Ack As Boolean
 
                 ' A zero-byte result is not parsed, and the re-arm below this block still runs.
@@ -352,7 +352,7 @@ Public Class Browser
                                 ReDim Preserve systemData(UBound(systemData) - 1)
                             Else
                                 'keep waiting for incoming data
-                                handler.BeginReceiveFrom(recv_state.buffer, 0, recv_state.BufferSize, SocketFlags.None, New IPEndPoint(IPAddress.Any, 5000), AddressOf ReceiveCallback, recv_state)
+                                handler.BeginReceiveFrom(recv_state.buffer, 0, recv_state.BufferSize, SocketFlags.None, New IPEndPoint(IPAddress.Any, iPort), AddressOf ReceiveCallback, recv_state)
                                 ' Exit Sub skips the re-arm at the end of this routine, so the
                                 ' receive has to be re-armed here or no further datagrams would
                                 ' arrive.
@@ -493,7 +493,6 @@ Public Class Browser
                         ElseIf InStr(strdata, "OBVODEX ERROR") Then
                             RaiseEvent ErrorMsg("Received error")
                             Me.tmrConfig.Enabled = False
-                            Dim errorType As String
                             Dim VeryTemp As String
                             Dim Temp As String
                             Dim errorCode As Integer
@@ -521,7 +520,7 @@ Public Class Browser
                     End If
                 End If
                 'keep waiting for incoming data
-                handler.BeginReceiveFrom(recv_state.buffer, 0, recv_state.BufferSize, SocketFlags.None, New IPEndPoint(IPAddress.Any, 5000), AddressOf ReceiveCallback, recv_state)
+                handler.BeginReceiveFrom(recv_state.buffer, 0, recv_state.BufferSize, SocketFlags.None, New IPEndPoint(IPAddress.Any, iPort), AddressOf ReceiveCallback, recv_state)
             End If
         Catch ex As Exception
             Console.WriteLine("EXCEPTION: " & ex.ToString)
@@ -576,7 +575,7 @@ Public Class Browser
     ''' </summary>
     Private Sub setData(ByVal data As String, ByVal sysIndex As Integer, ByVal fromError As Boolean)
         m_systems(sysIndex) = New SIS 'clear contents of the current list item
-        Dim test_str, param As String 'test_str to store each of the returns
+        Dim test_str As String 'test_str to store each of the returns
         While Len(data) > 3
             Dim Temp As Integer = InStr(data, vbLf)
             If Temp > 0 Then
@@ -683,9 +682,8 @@ Public Class Browser
         Dim i As Integer
         For i = 0 To Me.m_NumSys - 1
             If Me.m_systems(i).m_SISStatus = SIS.SISStatusConst.Crashing Then
-                ' A Date tick is 100 ns, so 10,000,000 ticks is one second. An m_initTime of 0
-                ' means no log is pending.
-                If Me.m_systems(i).m_initTime <> 0 And (Date.Now.Ticks - Me.m_systems(i).m_initTime > 10000000.0) Then ' 1 second
+                ' An m_initTime of 0 means no log is pending.
+                If Me.m_systems(i).m_initTime <> 0 And (Date.Now.Ticks - Me.m_systems(i).m_initTime > TimeSpan.TicksPerSecond) Then
                     'OK the system should have been crashing by now, or at least it has been for more than a second and should get to "crashed status, so output it"
                     If m_sendLog Then
                         ' The log reported here is whatever has been collected so far, and it is
