@@ -56,7 +56,7 @@ Public Class OBVODEXBackChannel
         Dim Port As Integer
         Dim IsConnected As Boolean
         Dim CameraType As CameraType
-        Dim CamaraResolution As CCDResolutionEnum
+        Dim CameraResolution As CCDResolutionEnum
         Dim AcqWindowX1 As Integer
         Dim AcqWindowY1 As Integer
         Dim AcqWindowX2 As Integer
@@ -602,10 +602,10 @@ Public Class OBVODEXBackChannel
     End Property
     Public Property CameraResolution() As CCDResolutionEnum
         Get
-            Return pOBVODEXCamera.CamaraResolution
+            Return pOBVODEXCamera.CameraResolution
         End Get
         Set(ByVal value As CCDResolutionEnum)
-            pOBVODEXCamera.CamaraResolution = value
+            pOBVODEXCamera.CameraResolution = value
         End Set
     End Property
     Public Property SIDPictureBox() As PictureBox
@@ -1264,7 +1264,7 @@ Public Class OBVODEXBackChannel
         Dim bits As Integer
         Dim hsidDC As IntPtr
         Dim hbmpSid As IntPtr
-        Dim hwDC As IntPtr
+        Dim hWnd As IntPtr
         Dim hDC As IntPtr
         Dim Hbmp As IntPtr
         Dim bmWidth As Integer
@@ -1279,17 +1279,17 @@ Public Class OBVODEXBackChannel
             If sysinfo.wProcessorArchitecture.ToString() = "ARM" Then
                 Dim bh As Integer
                 Dim extraBytes As Integer
-                Dim hdcDest As IntPtr
-                Dim hdcSource As IntPtr
+                Dim hImageDC As IntPtr
+                Dim hOldBitmap As IntPtr
                 Dim hScreenDC As IntPtr
-                Dim myCompDC2DstDC5 As IntPtr
-                Dim myCompDC4SrcDC1 As IntPtr
-                Dim myCompDC3DstDC As IntPtr
+                Dim hImageBitmap As IntPtr
+                Dim hCompatibleBitmap As IntPtr
+                Dim hCompatibleDC As IntPtr
                 Dim height As Integer
                 Dim width As Integer
                 Dim myInMemoryBitmap As OpenNETCF.GDIInternals.InMemoryBitmap
-                hdcDest = CreateCompatibleDC(IntPtr.Zero)
-                myCompDC3DstDC = CreateCompatibleDC(IntPtr.Zero)
+                hImageDC = CreateCompatibleDC(IntPtr.Zero)
+                hCompatibleDC = CreateCompatibleDC(IntPtr.Zero)
                 hScreenDC = GetDC(IntPtr.Zero)
                 width = 160
                 height = 120
@@ -1302,17 +1302,17 @@ Public Class OBVODEXBackChannel
                 img24bppBuff = GetImageWordAlignedBytes()
                 ' The bitmap takes the current Width and Height, which must match the buffer size
                 ' set by ProcessBGImageHeader.
-                myCompDC2DstDC5 = CreateBitmap(pOBVODEXImage.Width, pOBVODEXImage.Height, 1, 24, img24bppBuff)
-                myCompDC4SrcDC1 = CreateCompatibleBitmap(myCompDC3DstDC, 240, 180)
+                hImageBitmap = CreateBitmap(pOBVODEXImage.Width, pOBVODEXImage.Height, 1, 24, img24bppBuff)
+                hCompatibleBitmap = CreateCompatibleBitmap(hCompatibleDC, 240, 180)
                 mybmp = New Bitmap(240, 180)
                 myInMemoryBitmap = OpenNETCF.GDIInternals.BitmapHandler.GetInMemoryBitmap(mybmp)
-                hdcSource = SelectObject(hdcDest, myCompDC2DstDC5)
+                hOldBitmap = SelectObject(hImageDC, hImageBitmap)
                 ' Always scales into the fixed 240 × 180 bitmap whatever the sampled size, and the
                 ' picture box is resized to match.
                 StretchBlt(myInMemoryBitmap.hMemoryDC, _
                           0, 0, _
                           myInMemoryBitmap.cx, myInMemoryBitmap.cy, _
-                          hdcDest, 0, 0, _
+                          hImageDC, 0, 0, _
                           width, height, SRCCOPY)
 
                 'Paint image right here
@@ -1324,11 +1324,11 @@ Public Class OBVODEXBackChannel
                 pSIDPBox.Refresh()
                 ' The previous object goes back into the DC before the bitmap is deleted, because
                 ' GDI does not delete an object that is still selected into a DC.
-                myCompDC2DstDC5 = SelectObject(hdcDest, hdcSource)
-                DeleteObject(myCompDC4SrcDC1)
-                DeleteDC(myCompDC3DstDC)
-                DeleteObject(myCompDC2DstDC5)
-                DeleteDC(hdcDest)
+                hImageBitmap = SelectObject(hImageDC, hOldBitmap)
+                DeleteObject(hCompatibleBitmap)
+                DeleteDC(hCompatibleDC)
+                DeleteObject(hImageBitmap)
+                DeleteDC(hImageDC)
                 DeleteDC(myInMemoryBitmap.hMemoryDC)
                 ReleaseDC(IntPtr.Zero, hScreenDC)
 
@@ -1337,9 +1337,9 @@ Public Class OBVODEXBackChannel
                 pShownBitmap = mybmp
             ElseIf sysinfo.wProcessorArchitecture.ToString() = "Intel" Then
                 img24bppBuff = GetImageWordAlignedBytes()
-                hwDC = GetActiveWindow()
-                RaiseEvent DebugInfo("Paint->hWnd:" & hwDC.ToString)
-                hDC = GetDC(hwDC)
+                hWnd = GetActiveWindow()
+                RaiseEvent DebugInfo("Paint->hWnd:" & hWnd.ToString)
+                hDC = GetDC(hWnd)
                 RaiseEvent DebugInfo("Paint->hwDC:" & hDC.ToString)
                 bmWidth = 160
                 bmHeight = 120
@@ -1371,7 +1371,7 @@ Public Class OBVODEXBackChannel
                 RaiseEvent DebugInfo("Paint->DeleteHBmp:" & StretchResult)
                 DeleteResult = DeleteDC(hsidDC)
                 RaiseEvent DebugInfo("Paint->DeleteHDC:" & StretchResult)
-                DeleteResult = ReleaseDC(hwDC, hDC)
+                DeleteResult = ReleaseDC(hWnd, hDC)
                 RaiseEvent DebugInfo("Paint->DeleteHwDC:" & StretchResult)
             End If
         Catch Ex As Exception
@@ -1396,13 +1396,13 @@ Public Class OBVODEXBackChannel
         ' Background timer callback procedure. It gets invoked every 50ms
 
         Try
-            Dim pBytesReceived As Net.Sockets.SocketFlags = Net.Sockets.SocketFlags.None
-            Dim byteSent As Integer = 0
-            Dim byteSent1 As Integer = 0
-            Dim iretval As Integer
+            Dim receiveFlags As Net.Sockets.SocketFlags = Net.Sockets.SocketFlags.None
+            Dim bytesRead As Integer = 0
+            Dim bytesReadAtStart As Integer = 0
+            Dim bytesAvailable As Integer
 
             ' Get how many bytes we can expect per read
-            iretval = pbgSocket.Available
+            bytesAvailable = pbgSocket.Available
             ' ReadBuffer gets dataLength + 1 elements. The two copies move the unread bytes to
             ' index 0, leaving head at 0, tail equal to dataLength and all free space in one block
             ' at the end.
@@ -1417,27 +1417,27 @@ Public Class OBVODEXBackChannel
             pPacketBuffer.spaceAvailable = pPacketBuffer.buffersize - pPacketBuffer.dataLength
 
             ' If there is not enough spaceAvailable, we read what fits and processing makes room
-            If iretval > pPacketBuffer.spaceAvailable Then
+            If bytesAvailable > pPacketBuffer.spaceAvailable Then
                 RaiseEvent DebugInfo("Buffer Full")
                 ' TCP keeps the rest until a later tick
-                iretval = pPacketBuffer.spaceAvailable
+                bytesAvailable = pPacketBuffer.spaceAvailable
             End If
-            If iretval > 0 Then
+            If bytesAvailable > 0 Then
                 ' If the read region of the buffer will overflow the end of the buffer, we need to read in
                 ' two separate 'wrapping' chunks. If not, we can read it all in directly
-                If iretval + pPacketBuffer.tail > pPacketBuffer.buffersize Then
+                If bytesAvailable + pPacketBuffer.tail > pPacketBuffer.buffersize Then
                     ' Read in from the tail until the end of the buffer
-                    byteSent = pbgSocket.Receive(pPacketBuffer.ByteBuffer, pPacketBuffer.tail, pPacketBuffer.buffersize - pPacketBuffer.tail, pBytesReceived)
+                    bytesRead = pbgSocket.Receive(pPacketBuffer.ByteBuffer, pPacketBuffer.tail, pPacketBuffer.buffersize - pPacketBuffer.tail, receiveFlags)
                     ' Read the rest of the required bytes from the start of the buffer
-                    byteSent1 = pbgSocket.Receive(pPacketBuffer.ByteBuffer, 0, iretval - (pPacketBuffer.buffersize - pPacketBuffer.tail), pBytesReceived)
-                    pPacketBuffer.tail = byteSent1
+                    bytesReadAtStart = pbgSocket.Receive(pPacketBuffer.ByteBuffer, 0, bytesAvailable - (pPacketBuffer.buffersize - pPacketBuffer.tail), receiveFlags)
+                    pPacketBuffer.tail = bytesReadAtStart
                 Else
                     ' Receive may return fewer bytes than requested, so tail and dataLength
                     ' advance by the count actually returned.
-                    byteSent = pbgSocket.Receive(pPacketBuffer.ByteBuffer, pPacketBuffer.tail, iretval, pBytesReceived)
-                    pPacketBuffer.tail += byteSent
+                    bytesRead = pbgSocket.Receive(pPacketBuffer.ByteBuffer, pPacketBuffer.tail, bytesAvailable, receiveFlags)
+                    pPacketBuffer.tail += bytesRead
                 End If
-                pPacketBuffer.dataLength += byteSent + byteSent1
+                pPacketBuffer.dataLength += bytesRead + bytesReadAtStart
                 pPacketBuffer.spaceAvailable = pPacketBuffer.buffersize - pPacketBuffer.dataLength
                 ' Since messages are limited to < 255 bytes long, just try to process a message each time we get data
                 ProcessPacket()
