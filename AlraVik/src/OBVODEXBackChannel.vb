@@ -419,7 +419,7 @@ Public Class OBVODEXBackChannel
             .head = 0
             .tail = 0
             .buffersize = 64000
-            .spaceAvailable = 64000
+            .spaceAvailable = .buffersize
             .dataLength = 0
             ReDim .ByteBuffer(.buffersize)
         End With
@@ -899,11 +899,8 @@ Public Class OBVODEXBackChannel
     ''' exceptions are swallowed here, so ProcessPacket still removes a bad packet.
     ''' </summary>
     Private Function GetBGLine() As String
-        Dim NowIt As DateTime = DateTime.Now
-        Dim packetEnd As Integer
         Dim PType As PacketEnum
         Try
-            packetEnd = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
             ' The type is the first payload byte, right after the two length bytes. PacketEnum
             ' values are these type codes.
             PType = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
@@ -943,11 +940,7 @@ Public Class OBVODEXBackChannel
     ''' offset 11. Nothing is drawn here.
     ''' </summary>
     Private Function ProcessBGPacketHeader() As String
-        Dim packetType As Integer
-        Dim dataLength As Integer
         t1 = DateTime.Now
-        packetType = PeekInt16(pPacketBuffer.head + 0)
-        dataLength = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
         pOBVODEXImage.ImageID = PeekInt32(pPacketBuffer.head + 3)
         pOBVODEXImage.AcquisitionTime = PeekInt32(pPacketBuffer.head + 7)
         pOBVODEXImage.InspectionProductID = PeekInt16(pPacketBuffer.head + 11)
@@ -968,13 +961,9 @@ Public Class OBVODEXBackChannel
     ''' mark byte at 35 and the product result at 36. CCD width and height are at 38 and 40.
     ''' </summary>
     Private Function ProcessBGImageHeader() As String
-        Dim dataLength As Integer
-        Dim packetType As Integer
         Dim ImageHeight As Integer
         Dim ImageWidth As Integer
 
-        packetType = PeekInt16(pPacketBuffer.head + 0)
-        dataLength = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
         pOBVODEXImage.ImageID = PeekInt32(pPacketBuffer.head + 3)
         pOBVODEXImage.WindowX1 = PeekInt16(pPacketBuffer.head + 7)
         pOBVODEXImage.WindowY1 = PeekInt16(pPacketBuffer.head + 9)
@@ -1015,7 +1004,7 @@ Public Class OBVODEXBackChannel
            pOBVODEXImage.WindowX1 < 0 OrElse pOBVODEXImage.WindowY1 < 0 OrElse _
            pOBVODEXImage.WindowX2 > pOBVODEXCamera.CCDWidth OrElse _
            pOBVODEXImage.WindowY2 > pOBVODEXCamera.CCDHeight OrElse _
-           CLng(ImageWidth) * CLng(ImageHeight) * 3L >= CLng(Integer.MaxValue) Then
+           CLng(ImageWidth) * CLng(ImageHeight) * 3L >= Integer.MaxValue Then
             RaiseEvent DebugInfo("ProcessBGImageHeader->InvalidWindow")
             Exit Function
         End If
@@ -1047,14 +1036,12 @@ Public Class OBVODEXBackChannel
     End Function
 
     Private Function ProcessBGImageName() As String
-        Dim dataLength As Integer
-        Dim packetType As Integer
+        Dim packetLength As Integer
 
-        packetType = PeekInt16(pPacketBuffer.head + 0)
-        dataLength = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
+        packetLength = PeekInt16(pPacketBuffer.head + 0)
         pOBVODEXImage.ImageID = PeekInt32(pPacketBuffer.head + 3)
         pOBVODEXImage.ImageName = PeekString(pPacketBuffer.head + 7, _
-                                          (packetType - 6))
+                                          (packetLength - 6))
     End Function
 
     ''' <summary>
@@ -1062,15 +1049,13 @@ Public Class OBVODEXBackChannel
     ''' bytes past the buffer end instead of throwing.
     ''' </summary>
     Private Function ProcessBGImageData() As String
-        Dim dataLength As Integer
         Dim ix As Integer
         Dim aByte As Byte
         Dim plnMinus As Integer
-        Dim packetType As Integer
+        Dim packetLength As Integer
         Dim byteStart As Integer
         Try
-            packetType = PeekInt16(pPacketBuffer.head + 0)
-            dataLength = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
+            packetLength = PeekInt16(pPacketBuffer.head + 0)
             pOBVODEXImage.ImageID = PeekInt32(pPacketBuffer.head + 3)
             ' In color mode each format fills one byte of every three-byte pixel. Format 1 writes
             ' offset 2, format 2 offset 1, and format 3 and all others offset 0. The test below
@@ -1087,10 +1072,10 @@ Public Class OBVODEXBackChannel
 
             If (ImageColorMode = ColorMode.Color) And (pImageFormat < 4) Then
                 byteStart = (pPacketBuffer.head + 7)
-                ' The inclusive bound covers the packetType − 6 bytes between the image ID and the
+                ' The inclusive bound covers the packetLength − 6 bytes between the image ID and the
                 ' CR (length = type 1 + ID 4 + data + CR 1). Example: length 106 carries 100 pixel
                 ' bytes.
-                For ix = 0 To (packetType - 7)
+                For ix = 0 To (packetLength - 7)
                     ' In color mode pCPixIndex counts pixels, and this guard checks that the
                     ' target byte exists.
                     If pCPixIndex < 0 OrElse (pCPixIndex * 3) + plnMinus >= pRGBImageBuffer.Length Then
@@ -1104,7 +1089,7 @@ Public Class OBVODEXBackChannel
                 byteStart = (pPacketBuffer.head + 7)
                 ' In grayscale pCPixIndex counts bytes, not pixels. Each sample is written three
                 ' times and the index moves by 3.
-                For ix = 0 To (packetType - 7)
+                For ix = 0 To (packetLength - 7)
                     If pCPixIndex < 0 OrElse (pCPixIndex) + 2 >= pRGBImageBuffer.Length Then
                         Exit For
                     End If
@@ -1121,11 +1106,7 @@ Public Class OBVODEXBackChannel
     End Function
 
     Private Function ProcessBGImageEndImage() As String
-        Dim dataLength As Integer
-        Dim packetType As Integer
 
-        packetType = PeekInt16(pPacketBuffer.head + 0)
-        dataLength = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
         pOBVODEXImage.ImageID = PeekInt32(pPacketBuffer.head + 3)
 
         ' This is the only place pCPixIndex goes back to 0. In color mode a plane starts at pixel
@@ -1138,10 +1119,6 @@ Public Class OBVODEXBackChannel
     ''' DrawImage swallows its own exceptions, so OnImage is raised even when drawing failed.
     ''' </summary>
     Private Function ProcessBGImageEnd() As String
-        Dim dataLength As Integer
-        Dim packetType As Integer
-        packetType = PeekInt16(pPacketBuffer.head + 0)
-        dataLength = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
         pOBVODEXImage.ImageID = PeekInt32(pPacketBuffer.head + 3)
         b = pOBVODEXImage.ImageID
         DrawImage(pOBVODEXImage.ImageID)
@@ -1149,11 +1126,7 @@ Public Class OBVODEXBackChannel
     End Function
 
     Private Function GetBGPacketEnd() As String
-        Dim dataLength As Integer
-        Dim packetType As Integer
 
-        packetType = PeekInt16(pPacketBuffer.head + 0)
-        dataLength = pPacketBuffer.ByteBuffer(pPacketBuffer.head + 2)
     End Function
     ''' <summary>
     ''' Returns the live buffer, not a copy. Later data packets overwrite it and a size change
@@ -1261,7 +1234,6 @@ Public Class OBVODEXBackChannel
         Dim img24bppBuff As Byte()
         Dim sysinfo As Global.OpenNETCF.Win32.Core.SystemInfo
         Dim mybmp As Bitmap
-        Dim bits As Integer
         Dim hsidDC As IntPtr
         Dim hbmpSid As IntPtr
         Dim hWnd As IntPtr
@@ -1277,8 +1249,6 @@ Public Class OBVODEXBackChannel
         Try
             sysinfo = Global.OpenNETCF.Win32.Core.GetSystemInfo()
             If sysinfo.wProcessorArchitecture.ToString() = "ARM" Then
-                Dim bh As Integer
-                Dim extraBytes As Integer
                 Dim hImageDC As IntPtr
                 Dim hOldBitmap As IntPtr
                 Dim hScreenDC As IntPtr
@@ -1291,14 +1261,8 @@ Public Class OBVODEXBackChannel
                 hImageDC = CreateCompatibleDC(IntPtr.Zero)
                 hCompatibleDC = CreateCompatibleDC(IntPtr.Zero)
                 hScreenDC = GetDC(IntPtr.Zero)
-                width = 160
-                height = 120
-
                 width = pOBVODEXImage.Width
                 height = pOBVODEXImage.Height
-                bits = 3
-                extraBytes = (pOBVODEXImage.Width * bits) Mod 4
-                bh = (bits * pOBVODEXImage.Width) + extraBytes
                 img24bppBuff = GetImageWordAlignedBytes()
                 ' The bitmap takes the current Width and Height, which must match the buffer size
                 ' set by ProcessBGImageHeader.
@@ -1341,8 +1305,6 @@ Public Class OBVODEXBackChannel
                 RaiseEvent DebugInfo("Paint->hWnd:" & hWnd.ToString)
                 hDC = GetDC(hWnd)
                 RaiseEvent DebugInfo("Paint->hwDC:" & hDC.ToString)
-                bmWidth = 160
-                bmHeight = 120
                 bmWidth = ImageWidth
                 bmHeight = ImageHeight
                 hsidDC = CreateCompatibleDC(IntPtr.Zero)
@@ -1566,7 +1528,7 @@ Public Class OBVODEXBackChannel
                                              pPacketBuffer.ByteBuffer(pPacketBuffer.head + 5) << 8 Or _
                                              pPacketBuffer.ByteBuffer(pPacketBuffer.head + 4)
 
-        returnValue = returnValueLower Or CLng(returnValueUpper << 32)
+        returnValue = returnValueLower Or returnValueUpper << 32
 
         PullInt64 = returnValue
     End Function
